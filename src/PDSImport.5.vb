@@ -263,9 +263,10 @@ Partial Public Class PDSImport
 
                 'DB in die angegebene Datei schreiben
                 Dim objDestFileName As String = DestFileName
-                ' Every "/" becomes "_", so the name is saved as one file name instead of a folder
-                ' path. Error messages still show the name as it was passed.
-                If objDestFileName.Contains("/") Then
+                ' Where "/" is not the folder separator, every "/" becomes "_", so the name is saved
+                ' as one file name instead of a folder path. Error messages still show the name as it
+                ' was passed.
+                If objDestFileName.Contains("/") AndAlso IO.Path.DirectorySeparatorChar <> "/"c Then
                     objDestFileName = objDestFileName.Replace("/", "_")
                 End If
                 objTempDB.SaveAs(objDestFileName, DwgVersion.AC3200)

@@ -12,6 +12,15 @@ Partial Public Class PDSImport
       Private pGeneralAtts As Collection
       Private pViewAtts As Collection
       Private pViewAtts_FirstViewIndex As String
+      Friend pNewAendIndex As Integer
+
+      Public Sub New()
+         pGeneralAtts = New Collection
+         pViewAtts = New Collection
+         pViewAtts_FirstViewIndex = ""
+         pDwgNrColl = New Collection
+         pDwgNrRefColl = New Collection
+      End Sub
 
       ''' <summary>
       ''' Returns left top and right bottom coords of the border in meters. In range X/Y

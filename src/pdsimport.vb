@@ -332,7 +332,7 @@ Partial Public Class PDSImport
                 End If
 
                 'get name of title-block and border (for S3D)
-                If ImportType = "SMARTSKETCH_3D" Then
+                If ImportType = "SMARTSKETCH_3D" AndAlso ok Then
                     ok = IniSettingsConten_SmartSketch3D.getBorderAndTitleName(AcadDocDB, True, 0.01)
                     If Not ok Then
                         TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error getting name of block for title-block and border", Nothing, TORTERIOMessaging.MsgTypes.Error, False, Nothing)
@@ -1001,6 +1001,15 @@ Partial Public Class PDSImport
 
         Return RetFilename
 
+    End Function
+
+    ''' <summary>
+    ''' The NN of a name built by getSaveName, "&lt;MRP-Nr.&gt;_&lt;Zeichn.-Nr.&gt;_&lt;NN&gt;[_&lt;Benenung&gt;].dwg"; -1 without one.
+    ''' </summary>
+    Friend Shared Function getRevIndexFromFilename(ByVal fileName As String) As Integer
+        Dim parts() As String = IO.Path.GetFileNameWithoutExtension(fileName).Split("_"c)
+        If parts.Length > 2 AndAlso IsNumeric(parts(2)) Then Return CInt(Val(parts(2)))
+        Return -1
     End Function
 
 End Class
