@@ -22,9 +22,9 @@ Public Module Drawings
     End Sub
 
     ''' <summary>Opens the input as the active document, as the host does, and imports it into OUT.</summary>
-    Public Function Import(ByVal input As String, ByVal importType As String, Optional ByRef format As String = "", Optional ByVal config As String = Nothing) As String
+    Public Function Import(ByVal input As String, ByVal importType As String, Optional ByRef format As String = "", Optional ByVal eraseDimensions As Boolean = False) As String
         Dim doc = Bricscad.ApplicationServices.Application.DocumentManager.Open(input, False)
-        Return TORTERIO.Beltanor.PDSExchange.PDSImport.Import(If(config, Drawings.Config), Template, doc.Database, "OUT", importType, False, format)
+        Return TORTERIO.Beltanor.PDSExchange.PDSImport.Import(Config, Template, doc.Database, "OUT", importType, eraseDimensions, format)
     End Function
 
     Public Function Read(ByVal fileName As String) As Database

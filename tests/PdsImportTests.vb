@@ -92,7 +92,7 @@ Public Class PdsImportTests
     Public Sub Import_PDS_NextRevision()
         NewWorkFolder()
         Dim first As String = Import("IN/PDS/M1.DWG", "PDS")
-        Dim second As String = Import("IN/PDS/M1.DWG", "PDS")
+        Dim second As String = Import("IN/PDS/M1.DWG", "PDS", eraseDimensions:=True)
 
         Assert.Equal(Path.GetFullPath("OUT/M1_Z2_02_Pipe.dwg"), Path.GetFullPath(second))
         Assert.Equal("01", Atts(Inserts(Read(first), "sk-edms_elvonia-pk_standard*").Single)("AE"))
@@ -100,8 +100,9 @@ Public Class PdsImportTests
         Assert.Equal("02", Atts(Inserts(db, "sk-edms_elvonia-pk_standard*").Single)("AE"))
         Assert.Single(Inserts(db, "A1_rahmen"))
         Assert.Equal(4, Inserts(db, "sk-edms_aenderung_block").Count)
-        ' the earlier _PDS geometry is replaced, not doubled
+        ' the earlier _PDS geometry is replaced, not doubled; dimensions are erased as asked
         Assert.Equal(2, ModelSpace(db).OfType(Of Line).Count(Function(l) l.Layer = "R_ROH_PDS"))
+        Assert.Empty(ModelSpace(db).OfType(Of Dimension))
     End Sub
 
     <Fact>

@@ -1,8 +1,13 @@
 ' Stand-in for the CAD host's .NET API (Teigha.DatabaseServices database, transactions and ids; Teigha.Runtime.RXClass).
 ' A Database keeps its objects in memory (handle -> object) and GetObject gives the live object, so every change takes
 ' effect at once: there is no undo, Commit only ends a transaction and Dispose without Commit keeps the changes.
-' ReadDwgFile and SaveAs read and write the stand-in's XML drawing format (FORMAT.md) under the given file name;
-' it adds VerticalMode to texts and Dimtmove to dimensions, and keeps XData values 1040-1042 as Double, 1070 as Short,
+' ReadDwgFile and SaveAs read and write the stand-in's XML drawing format under the given file name (the example's
+' drawings show it): <Drawing Dimscale Insunits Lunits> holds <Layer Name Color LineWeight Frozen/>, <TextStyle Name/>,
+' <DimStyle Name/> and <Block Name> (model space is the block "*Model_Space") with <Line Start End/>, <Text>, <MText>,
+' <AttDef>, <Insert Name Position Scale Rotation> with its <Attrib>s, and <Dimension XLine1 XLine2 DimLine TextPosition
+' Dimscale Dimlfac Style/>; each entity has Layer, Color (ACI, 256 ByLayer), LineWeight and <XData><V Code Value/></XData>,
+' each text Text, Position, AlignmentPoint, HorizontalMode, VerticalMode, Height, WidthFactor, Rotation, Style (and
+' Tag, Invisible). Points are "x,y[,z]"; a value left out takes its default. XData values 1040-1042 are kept as Double, 1070 as Short,
 ' 1071 as Integer, others as String. The dimension blocks "*D<n>" are not written; reading makes them anew.
 ' Copies into another database (Insert, Wblock, WblockCloneObjects) bring the layers, styles and block definitions
 ' their entities name; a record of that name already there is kept (DuplicateRecordCloning.Ignore).
