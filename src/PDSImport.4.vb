@@ -431,7 +431,8 @@ Partial Public Class PDSImport
 
                 If okFlg = True Then
                     ' Order matters: geometry is replaced first, then the revision is raised, then
-                    ' the result is saved; each step runs only when the one before returned True.
+                    ' the result is saved; each step runs only when the one before returned True,
+                    ' and doSave returns False when one did not.
                     okFlg = doSave_replaceGeom(originalDB, genericDWGDB)
                 End If
 
@@ -445,6 +446,7 @@ Partial Public Class PDSImport
                     '-> save the file with next Revision
                     genericDWGDB.SaveAs(DestFileName2, DwgVersion.Current)
                 End If
+                doSave = okFlg
             Catch ex As Exception
                 TORTERIOTools.TORTERIOMessaging.MessageAdd("Error combining temporary PDS-geometry with existing file (filename: '" & DestFileName1 & "')", "TORTERIO.Beltanor.PDSExchange.PDSImport.doSave", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Undefined, False, Nothing)
                 doSave = False

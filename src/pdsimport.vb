@@ -221,13 +221,13 @@ Partial Public Class PDSImport
                         Case "PDS"
                             ' PDS revision lookup searches DestDirectory for files starting with
                             ' getSaveName_Part1. If any match, NewFilenameSupposed is the last
-                            ' match and NewFilename is a fresh name for the next revision. If none
+                            ' match by name and NewFilename is a fresh name for the next revision. If none
                             ' match, both names are the same. That equality later decides whether
                             ' a border and title block get inserted.
                             Dim temsplateName As String = iniFile_PDS.getSaveName_Part1 & "*.dwg"
-                            Dim fnames As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(DestDirectory, FileIO.SearchOption.SearchTopLevelOnly, {temsplateName})
+                            Dim fnames As List(Of String) = My.Computer.FileSystem.GetFiles(DestDirectory, FileIO.SearchOption.SearchTopLevelOnly, {temsplateName}).OrderBy(Function(f) f, StringComparer.OrdinalIgnoreCase).ToList
                             If Not fnames Is Nothing AndAlso fnames.Count > 0 Then
-                                Dim maxRev As Integer = getRevIndexFromFilename(fnames(fnames.Count - 1))
+                                Dim maxRev As Integer = getRevIndexFromFilename(fnames(fnames.Count - 1), iniFile_PDS.getSaveName_Part1 & "_")
                                 Dim rev2Check As Integer = iniFile_PDS.getLastRevIndex
                                 ' The revision is the ini file's last revision if that is higher
                                 ' than the one in the newest existing file name, otherwise one
@@ -1004,11 +1004,13 @@ Partial Public Class PDSImport
     End Function
 
     ''' <summary>
-    ''' The NN of a name built by getSaveName, "&lt;MRP-Nr.&gt;_&lt;Zeichn.-Nr.&gt;_&lt;NN&gt;[_&lt;Benenung&gt;].dwg"; -1 without one.
+    ''' The NN of a name built by getSaveName, "&lt;prefix&gt;&lt;NN&gt;[_&lt;Benenung&gt;].dwg", where prefix is getSaveName_Part1 &amp; "_"; -1 without one.
     ''' </summary>
-    Friend Shared Function getRevIndexFromFilename(ByVal fileName As String) As Integer
-        Dim parts() As String = IO.Path.GetFileNameWithoutExtension(fileName).Split("_"c)
-        If parts.Length > 2 AndAlso IsNumeric(parts(2)) Then Return CInt(Val(parts(2)))
+    Friend Shared Function getRevIndexFromFilename(ByVal fileName As String, ByVal prefix As String) As Integer
+        Dim name As String = IO.Path.GetFileNameWithoutExtension(fileName)
+        If Not name.StartsWith(prefix, StringComparison.OrdinalIgnoreCase) Then Return -1
+        Dim nn As String = name.Substring(prefix.Length).Split("_"c)(0)
+        If IsNumeric(nn) Then Return CInt(Val(nn))
         Return -1
     End Function
 

@@ -103,6 +103,29 @@ Public Class PdsImportTests
         ' the earlier _PDS geometry is replaced, not doubled; dimensions are erased as asked
         Assert.Equal(2, ModelSpace(db).OfType(Of Line).Count(Function(l) l.Layer = "R_ROH_PDS"))
         Assert.Empty(ModelSpace(db).OfType(Of Dimension))
+
+        ' the newest earlier revision is the last file by name, whatever order the folder lists
+        For Each nn As String In {"05", "06", "07", "08", "09", "10", "11", "12", "13"}
+            File.Copy(first, "OUT/M1_Z2_" & nn & "_Pipe.dwg")
+        Next
+        Dim third As String = Import("IN/PDS/M1.DWG", "PDS")
+        Assert.Equal(Path.GetFullPath("OUT/M1_Z2_14_Pipe.dwg"), Path.GetFullPath(third))
+        Assert.Equal("14", Atts(Inserts(Read(third), "sk-edms_elvonia-pk_standard*").Single)("AE"))
+
+        ' a merge step that fails writes no file and returns no name
+        db = Read(third)
+        For Each b As BlockReference In Inserts(db, "sk-edms_aenderung_block")
+            b.Erase()
+        Next
+        db.SaveAs(third, DwgVersion.Current)
+        Assert.Equal("", Import("IN/PDS/M1.DWG", "PDS"))
+        Assert.False(File.Exists("OUT/M1_Z2_15_Pipe.dwg"))
+
+        ' the NN follows the drawing's own prefix, even where "/" in Zeichn.-Nr. adds a "_"
+        NewWorkFolder()
+        File.WriteAllText("IN/PDS/M1.INI", File.ReadAllText("IN/PDS/M1.INI").Replace("Zeichn.-Nr.=Z2", "Zeichn.-Nr.=Z/2"))
+        Import("IN/PDS/M1.DWG", "PDS")
+        Assert.Equal(Path.GetFullPath("OUT/M1_Z_2_02_Pipe.dwg"), Path.GetFullPath(Import("IN/PDS/M1.DWG", "PDS")))
     End Sub
 
     <Fact>
