@@ -442,6 +442,7 @@ Partial Public Class PDSImport
                 TrAct.Commit()
             Catch ex As Exception
                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Unknown error scaling drawing", "TORTERIO.Beltanor.PDSExchange.PDSImport.scaleDrawing", ex)
+                _res = False
             Finally
                 If Not TrAct Is Nothing Then
                     TrAct.Dispose()
@@ -471,6 +472,7 @@ Partial Public Class PDSImport
                 TrAct.Commit()
             Catch ex As Exception
                 TORTERIO.TORTERIOTools.TORTERIOMessaging.MessageAdd("Unknown error scaling drawing", "TORTERIO.Beltanor.PDSExchange.PDSImport.moveDrawing", ex)
+                _res = False
             Finally
                 If Not TrAct Is Nothing Then
                     TrAct.Dispose()

@@ -326,6 +326,7 @@ Partial Public Class PDSImport
             Else
                 Ent.TransformBy(Mat)
             End If
+            ret = True
         Catch ex As Exception
             ret = False
         End Try
@@ -340,11 +341,12 @@ Partial Public Class PDSImport
 
             ' Only layer definitions are purged here; all erasures share one transaction, so an
             ' error leaves every layer in place.
-            purgeLayerDefs(TrAct, AcadDocDB)
+            purgeAll = purgeLayerDefs(TrAct, AcadDocDB)
 
-            TrAct.Commit()
+            If purgeAll Then TrAct.Commit()
         Catch ex As Exception
             TORTERIOTools.TORTERIOMessaging.MessageAdd("Error purging drawing ('" & AcadDocDB.Filename & "')", "TORTERIO.Beltanor.PDSExchange.PDSImport.purgeAll", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Undefined, False, Nothing)
+            purgeAll = False
         Finally
             If Not (TrAct Is Nothing) Then
                 TrAct.Dispose()
@@ -374,6 +376,7 @@ Partial Public Class PDSImport
             Next
         Catch ex As Exception
             TORTERIOTools.TORTERIOMessaging.MessageAdd("Error purging blockdefinitions in drawing ('" & AcadDocDB.Filename & "')", "TORTERIO.Beltanor.PDSExchange.PDSImport.purgeBlockDefs", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Undefined, False, Nothing)
+            purgeBlockDefs = False
         End Try
     End Function
 
@@ -394,6 +397,7 @@ Partial Public Class PDSImport
             Next
         Catch ex As Exception
             TORTERIOTools.TORTERIOMessaging.MessageAdd("Error purging blockdefinitions in drawing ('" & AcadDocDB.Filename & "')", "TORTERIO.Beltanor.PDSExchange.PDSImport.purgeBlockDefs", ex, TORTERIOTools.TORTERIOMessaging.MsgTypes.Undefined, False, Nothing)
+            purgeLayerDefs = False
         End Try
     End Function
 

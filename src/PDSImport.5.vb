@@ -242,10 +242,11 @@ Partial Public Class PDSImport
         Dim objReturn As Boolean = True
         Try
             Dim objTempTr As Transaction = Nothing
+            Dim objTempDB As Database = Nothing
             Try
                 ' This is a new database with a default drawing and no document. Only the
                 ' model-space entities of SourceDB, and what they reference, are written into it.
-                Dim objTempDB As New Database(True, True)
+                objTempDB = New Database(True, True)
                 objTempTr = SourceDB.TransactionManager.StartTransaction
                 Dim objModelSpace As BlockTableRecord = getModelSpace(objTempTr, SourceDB, OpenMode.ForRead)
                 Dim objObjIdColl As New ObjectIdCollection
@@ -272,6 +273,7 @@ Partial Public Class PDSImport
                 objTempDB.SaveAs(objDestFileName, DwgVersion.AC3200)
                 objTempDB.CloseInput(True)
                 objTempDB.Dispose()
+                objTempDB = Nothing
             Catch ex As Exception
                 MessageAdd("Error saving file under '" & DestFileName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.doSave_WBlock", ex, MsgTypes.Err, False, Nothing)
                 objReturn = False
@@ -279,6 +281,10 @@ Partial Public Class PDSImport
                 If objTempTr IsNot Nothing Then
                     objTempTr.Dispose()
                     objTempTr = Nothing
+                End If
+                If objTempDB IsNot Nothing Then
+                    objTempDB.Dispose()
+                    objTempDB = Nothing
                 End If
             End Try
         Catch ex As Exception
@@ -453,7 +459,7 @@ Partial Public Class PDSImport
                     Dim objTextStyleTable As TextStyleTable = CType(getObjectByObjectID(TrAct, AcadDocDB.TextStyleTableId, OpenMode.ForRead), TextStyleTable)
                     If objTextStyleTable.Has(ConfigRow("NewTextStyleName").ToString.Trim) Then
 
-                        Dim objTextStyleId As ObjectId = objTextStyleTable.Item(ConfigRow("NewTextStyleName").ToString)
+                        Dim objTextStyleId As ObjectId = objTextStyleTable.Item(ConfigRow("NewTextStyleName").ToString.Trim)
                         If objTextStyleId.IsValid AndAlso Not objTextStyleId.IsErased Then
                             Dim objObjType As String = objEnt.GetType.ToString
                             ' Types are compared exactly, so derived types such as
@@ -477,7 +483,7 @@ Partial Public Class PDSImport
                 AndAlso ConfigRow("NewDimStyleName").ToString.Length > 0 Then
                     Dim objDimStyleTable As DimStyleTable = CType(getObjectByObjectID(TrAct, AcadDocDB.DimStyleTableId, OpenMode.ForRead), DimStyleTable)
                     If objDimStyleTable.Has(ConfigRow("NewDimStyleName").ToString.Trim) Then
-                        Dim objDimStyleID As ObjectId = objDimStyleTable.Item(ConfigRow("NewDimStyleName").ToString)
+                        Dim objDimStyleID As ObjectId = objDimStyleTable.Item(ConfigRow("NewDimStyleName").ToString.Trim)
                         If objDimStyleID.IsValid AndAlso Not objDimStyleID.IsErased Then
                             Dim objDimStyleRec As DimStyleTableRecord = CType(getObjectByObjectID(TrAct, objDimStyleID, OpenMode.ForRead), DimStyleTableRecord)
 
@@ -501,6 +507,12 @@ Partial Public Class PDSImport
                         Dim objDimObj As Dimension = CType(objEnt, Dimension)
                         Dim objDimPos As Geometry.Point3d = objDimObj.TextPosition
                         objDimObj.Dimscale = DwgScale
+                        ' Without a style applied above, the source Dimlfac is still the
+                        ' dimension's own, and 1 stands for the style value.
+                        If objDimScaleFk = 0 Then
+                            objDimScaleFk = objDimObj.Dimlfac
+                            objDimObj.Dimlfac = 1
+                        End If
                         ' The source Dimlfac is treated as 1000 times the drawing scale times the
                         ' wanted factor. Dimlfac 50000 at DwgScale 50 gives 1, so the style value
                         ' is kept. 100000 at DwgScale 50 gives 2.

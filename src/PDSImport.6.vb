@@ -350,6 +350,14 @@ Partial Public Class PDSImport
          If bOK Then bOK = addBlockAttributes_invisible(AcadDocDB, TitleBlockRefID, "AusfuehrungsQualitaet".ToUpper, Me.pAusfuehrungsQualitaet)
          If bOK Then bOK = addBlockAttributes_invisible(AcadDocDB, TitleBlockRefID, "ELVONIA_NormTag".ToUpper, Me.pELVONIA_NormTag)
          If bOK Then bOK = addBlockAttributes_invisible(AcadDocDB, TitleBlockRefID, "SP_ObjectID".ToUpper, Me.pSP_ObjectID)
+         If bOK Then bOK = addBlockAttributes_invisible(AcadDocDB, TitleBlockRefID, "Projektname".ToUpper, Me.pProjektname)
+         If bOK Then bOK = addBlockAttributes_invisible(AcadDocDB, TitleBlockRefID, "Iso_Z_Nr".ToUpper, Me.pIso_Z_Nr)
+         If bOK Then bOK = addBlockAttributes_invisible(AcadDocDB, TitleBlockRefID, "REV_B_Nr".ToUpper, Me.pREV_B_Nr)
+         If bOK Then bOK = addBlockAttributes_invisible(AcadDocDB, TitleBlockRefID, "Plantcode".ToUpper, Me.pPlantcode)
+         If bOK Then bOK = addBlockAttributes_invisible(AcadDocDB, TitleBlockRefID, "Pl_Ur".ToUpper, Me.pPl_Ur)
+         If bOK Then bOK = addBlockAttributes_invisible(AcadDocDB, TitleBlockRefID, "Leitungsnummer_RKL".ToUpper, Me.pLeitungsnummer_RKL)
+         If bOK Then bOK = addBlockAttributes_invisible(AcadDocDB, TitleBlockRefID, "Autraggeber_Betrieb".ToUpper, Me.pAutraggeber_Betrieb)
+         If bOK Then bOK = addBlockAttributes_invisible(AcadDocDB, TitleBlockRefID, "Anlage_Objekt".ToUpper, Me.pAnlage_Objekt)
          Return bOK
       End Function
    End Class

@@ -437,7 +437,7 @@ Partial Public Class PDSImport
             If TagStr.Trim.Length > 0 AndAlso Me.pEDMSHeader IsNot Nothing AndAlso
                     Me.pEDMSHeader.Contains("SAP_GUID") AndAlso
                         Me.pEDMSValues IsNot Nothing AndAlso
-                            Me.pEDMSValues.Contains(TagStr.ToUpper) Then
+                            Me.pEDMSValues.Contains(TagStr.Trim.ToUpper) Then
                 ' The header maps the column name to its position in each stored value line.
                 Dim sapGUIDIndex As Integer = CInt(Me.pEDMSHeader.Item("SAP_GUID"))
 
@@ -458,7 +458,7 @@ Partial Public Class PDSImport
             If TagStr.Trim.Length > 0 AndAlso Me.pEDMSHeader IsNot Nothing AndAlso
                     Me.pEDMSHeader.Contains("NORM_TAG") AndAlso
                         Me.pEDMSValues IsNot Nothing AndAlso
-                            Me.pEDMSValues.Contains(TagStr.ToUpper) Then
+                            Me.pEDMSValues.Contains(TagStr.Trim.ToUpper) Then
                 ' For the example header, NORM_TAG is column 2, so the row
                 ' "A1_P1;"ANTRIEB";A1" yields "A1".
                 Dim normIndex As Integer = CInt(Me.pEDMSHeader.Item("NORM_TAG"))

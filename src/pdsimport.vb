@@ -91,9 +91,7 @@ Partial Public Class PDSImport
                 End If
 
                 ' isAcSonEnabled is true only when AcadDocDB is the drawing open as the current
-                ' document. It gates the pre- and post-scripts and the document lock. The
-                ' SMARTSKETCH_3D border import reads acDoc.Database, so that type needs the
-                ' drawing to be the current document.
+                ' document. It gates the pre- and post-scripts and the document lock.
                 isAcSonEnabled = Not acDoc Is Nothing
 
                 ' The condition is always true, so progress messages go out whether or not the
@@ -342,8 +340,8 @@ Partial Public Class PDSImport
                 'create block-reference for title-block
                 If ok Then
                     ' One transaction covers all block work for every type. It is committed at the
-                    ' end even if ok became False inside. An exception is logged and disposes the
-                    ' transaction, but ok keeps its value.
+                    ' end even if ok became False inside. An exception is logged, disposes the
+                    ' transaction and sets ok to False.
                     Dim acTrans As Teigha.DatabaseServices.Transaction = Nothing
                     Try
                         acTrans = AcadDocDB.TransactionManager.StartTransaction()
@@ -478,6 +476,8 @@ Partial Public Class PDSImport
                                                         'no revision blocks exist -> use version from list
                                                     End If
 
+                                                Else
+                                                    validRev = False
                                                 End If
                                             End If
 
@@ -610,14 +610,14 @@ Partial Public Class PDSImport
                                         Next
 
                                         'clone in reverse direction
-                                        Dim current_db_destination As Teigha.DatabaseServices.Database = acDoc.Database
+                                        Dim current_db_destination As Teigha.DatabaseServices.Database = AcadDocDB
                                         Dim current_blockTblRecID_destination As Teigha.DatabaseServices.ObjectId = TORTERIOAcadConn.TORTERIOAcTools.getModelSpaceID(current_db_destination)
                                         Dim current_idMapping As New Teigha.DatabaseServices.IdMapping()
 
                                         ' DuplicateRecordCloning.Ignore keeps any same-named
                                         ' symbol table record already in the target drawing
                                         ' instead of the one from the border file. The target is
-                                        ' the model space of the current document's database.
+                                        ' the model space of AcadDocDB.
                                         borderAndTitleBlockDB.WblockCloneObjects(borderAndTitleBlockObjIDs, current_blockTblRecID_destination, current_idMapping, Teigha.DatabaseServices.DuplicateRecordCloning.Ignore, False)
 
                                         ' The outer transaction is committed and a new one started
@@ -653,7 +653,7 @@ Partial Public Class PDSImport
 
                                         'add labels from old block to new block
                                         If Not borderAndTitleBlockBRExploded Is Nothing AndAlso borderAndTitleBlockBRExploded.Count > 0 Then
-                                            Dim current_blockTblRec As Teigha.DatabaseServices.BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(acTrans, acDoc.Database, Teigha.DatabaseServices.OpenMode.ForWrite)
+                                            Dim current_blockTblRec As Teigha.DatabaseServices.BlockTableRecord = TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(acTrans, AcadDocDB, Teigha.DatabaseServices.OpenMode.ForWrite)
 
                                             For Each acEnt As Teigha.DatabaseServices.Entity In borderAndTitleBlockBRExploded
                                                 If TypeOf acEnt Is Teigha.DatabaseServices.DBText AndAlso acEnt.Layer.ToUpper = "LABELS" Then
@@ -677,10 +677,7 @@ Partial Public Class PDSImport
                                     End If
 
                                     If ok Then
-                                        ' acDoc.Database and AcadDocDB are the same drawing here.
-                                        ' acDoc was only set when its file name matched
-                                        ' AcadDocDB's at the start.
-                                        Dim tileBlkRefId2 As Teigha.DatabaseServices.ObjectId = getTitleBlock(acDoc.Database)
+                                        Dim tileBlkRefId2 As Teigha.DatabaseServices.ObjectId = getTitleBlock(AcadDocDB)
                                         If tileBlkRefId2.IsValid Then
                                             Dim attList As Collection = getBlockAttributesFromText(AcadDocDB, tileBlkRefId2, TextToAtt_MaxDistX, 3.0, isAcSonEnabled, False)
 
@@ -764,6 +761,8 @@ Partial Public Class PDSImport
                                                             End Try
 
                                                         End If
+                                                    Else
+                                                        validRev = False
                                                     End If
                                                 End If
 
@@ -822,7 +821,8 @@ Partial Public Class PDSImport
 
                         acTrans.Commit()
                     Catch ex As Exception
-                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error during Block-Insertion", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                        TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error during Block-Insertion", ex, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                        ok = False
                     Finally
                         If Not acTrans Is Nothing Then
                             acTrans.Dispose()
@@ -900,7 +900,9 @@ Partial Public Class PDSImport
                                     blkRef = acTrans.GetObject(acObjID2, Teigha.DatabaseServices.OpenMode.ForWrite)
                                     Dim blockRec As Teigha.DatabaseServices.BlockTableRecord = acTrans.GetObject(blkRef.BlockTableRecord, Teigha.DatabaseServices.OpenMode.ForWrite)
                                     blkRef.Erase()
-                                    blockRec.Erase()
+                                    ' The definition goes with its last reference; the others
+                                    ' are still exploded from it.
+                                    If blockRec.GetBlockReferenceIds(True, False).Count = 0 Then blockRec.Erase()
                                 End If
                             End If
                         Next

@@ -47,6 +47,7 @@ Public Class IsometricImportTests
         Dim t = Atts(Inserts(db, "sk-edms_elvonia-pk_standard*").Single)
         Assert.Equal("AQ1", t("AUSFUEHRUNGSQUALITAET"))
         Assert.Equal("SP-0001", t("SP_OBJECTID"))
+        Assert.Equal({"Erweiterung", "AB123"}, {t("PROJEKTNAME"), t("PLANTCODE")})
         AssertSketchLayersMoved(db)
     End Sub
 

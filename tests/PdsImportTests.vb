@@ -86,6 +86,11 @@ Public Class PdsImportTests
         Assert.Equal(2, edms.Count)
         Assert.Equal({"A1_P1", "AB-CDEF", "GUID-A1", "ABCDE", "AB", "-"}, {"TAG_NUMMER_ELVONIA02", "TAG_NUMMER_NORM", "SAPGUID_ELVONIA", "PLANTCODE", "PLANTMEMBER", "BHG_MAINGROUP"}.Select(Function(k) edms(0)(k)))
         Assert.Equal({"B2_P2", "12X345", "GUID-B2", "12345", "12", "X"}, {"TAG_NUMMER_ELVONIA02", "TAG_NUMMER_NORM", "SAPGUID_ELVONIA", "PLANTCODE", "PLANTMEMBER", "BHG_MAINGROUP"}.Select(Function(k) edms(1)(k)))
+
+        ' a dimension whose config row names no dimension style: Dimlfac 50000 at 1:50 gives 1
+        NewWorkFolder()
+        File.WriteAllText("IN/PDS/M1.DWG", File.ReadAllText("IN/PDS/M1.DWG").Replace("Layer=""BEMASS"" Color=""4""", "Layer=""BEMASS"" Color=""1"""))
+        Assert.Equal(1.0, ModelSpace(Read(Import("IN/PDS/M1.DWG", "PDS"))).OfType(Of Dimension).Single.Dimlfac)
     End Sub
 
     <Fact>

@@ -38,6 +38,16 @@ Public Class SmartSketch3DImportTests
         Assert.Equal({"P-100", "GUID-0001", "AB-CDEF", "P", "P"}, {"TAG_NUMMER_ELVONIA02", "SAPGUID_ELVONIA", "TAG_NUMMER_NORM", "BAUHAUPTGRUPPE_ELVONIA01", "BHG_MAINGROUP"}.Select(Function(k) a(k)))
         Assert.Equal("PU-200", Atts(edms(1))("TAG_NUMMER_ELVONIA02"))
         Assert.Equal("M_PUM_TXT_V_GH", edms(1).Layer)
+
+        ' a drawing that is not the current document
+        NewWorkFolder()
+        Bricscad.ApplicationServices.Application.DocumentManager.Open("IN/PDS/M1.DWG", False)
+        Assert.Equal(Path.GetFullPath(saved), Path.GetFullPath(PDSImport.Import(Config, Template, Read("IN/S3D/S1.DWG"), "OUT", "SMARTSKETCH_3D", False, format)))
+
+        ' two references to one block: both are exploded
+        NewWorkFolder()
+        File.WriteAllText("IN/S3D/S1.DWG", File.ReadAllText("IN/S3D/S1.DWG").Replace("<Insert Name=""PUMP"" Position=""200,150""/>", "<Insert Name=""PUMP"" Position=""200,150""/><Insert Name=""PUMP"" Position=""300,150""/>"))
+        Assert.Equal(2, ModelSpace(Read(Import("IN/S3D/S1.DWG", "SMARTSKETCH_3D"))).OfType(Of Line).Count(Function(l) l.Layer = "M_PUM_XYZWV_G"))
     End Sub
 
     <Fact>
