@@ -2,7 +2,6 @@ Imports System.IO
 Imports Teigha
 Imports Teigha.DatabaseServices
 Imports TORTERIO.TORTERIOAcadConn.TORTERIOAcTools
-Imports TORTERIO.TORTERIOTools.ISHDBTools
 Imports TORTERIO.TORTERIOTools.TORTERIOMessaging
 Imports TORTERIO.TORTERIOTools.TORTERIOString
 

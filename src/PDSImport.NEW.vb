@@ -1,10 +1,5 @@
 Imports System.Data.SQLite
 
-Imports TORTERIO.Beltanor.PDSExchange.GeomUtils
-Imports TORTERIO.Beltanor.PDSExchange.StringUtils
-Imports TORTERIO.Beltanor.PDSExchange.ObjectUtils
-Imports TORTERIO.Beltanor.PDSExchange.RegionInfo
-
 Imports Microsoft.Win32
 
 Partial Public Class PDSImport
