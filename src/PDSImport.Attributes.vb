@@ -37,8 +37,8 @@ Partial Public Class PDSImport
                     Dim bName As String = bl.Name
                     If Not bl.AttributeCollection Is Nothing Then
                         If bl.AttributeCollection.Count > 0 Then
-                            For Each AttrNum As ObjectId In bl.AttributeCollection
-                                Dim AttTxt As AttributeReference = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, AttrNum, OpenMode.ForWrite)
+                            For Each AttrID As ObjectId In bl.AttributeCollection
+                                Dim AttTxt As AttributeReference = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, AttrID, OpenMode.ForWrite)
                                 Dim TagStr As String = AttTxt.Tag
                                 Dim ContentStr As String = AttTxt.TextString
 
@@ -127,15 +127,15 @@ Partial Public Class PDSImport
                                                     Dim txtCenter As New Point3d((ext3.X + ext4.X) / 2, (ext3.Y + ext4.Y) / 2, 0)
 
                                                     '#4.5 Get tolerance for the distance from the line to the left min..max
-                                                    Dim tolleraceThreshold As Double = (ext4.Y - ext3.Y) * 0.15
-                                                    If tolleraceThreshold > MaxDistY Then
-                                                        tolleraceThreshold = MaxDistY
+                                                    Dim toleranceThreshold As Double = (ext4.Y - ext3.Y) * 0.15
+                                                    If toleranceThreshold > MaxDistY Then
+                                                        toleranceThreshold = MaxDistY
                                                     End If
 
                                                     ' An attribute center inside the text box, with the
                                                     ' vertical tolerance, is an immediate hit. Distance
                                                     ' 0 and Exit For stop the search for this attribute.
-                                                    If AttCenter.X > ext3.X AndAlso AttCenter.Y > ext3.Y - tolleraceThreshold AndAlso AttCenter.X < ext4.X AndAlso AttCenter.Y < ext4.Y + tolleraceThreshold Then
+                                                    If AttCenter.X > ext3.X AndAlso AttCenter.Y > ext3.Y - toleranceThreshold AndAlso AttCenter.X < ext4.X AndAlso AttCenter.Y < ext4.Y + toleranceThreshold Then
                                                         ClosestTxtObj_X = ent
                                                         dist_X_min = 0
                                                         Exit For
@@ -196,7 +196,7 @@ Partial Public Class PDSImport
                                                     Dim oldWD As Database = HostApplicationServices.WorkingDatabase
                                                     HostApplicationServices.WorkingDatabase = AttTxt.Database
                                                     AttTxt.TextString = DirectCast(usedObj, DBText).TextString.Trim
-                                                    AttTxt.AdjustAlignment(AttrNum.Database)
+                                                    AttTxt.AdjustAlignment(AttrID.Database)
                                                     attrMatch = True
                                                     HostApplicationServices.WorkingDatabase = oldWD
                                                 Case GetType(MText).ToString
@@ -206,7 +206,7 @@ Partial Public Class PDSImport
                                                     ' copied untrimmed, including any formatting codes
                                                     ' they hold.
                                                     AttTxt.TextString = DirectCast(usedObj, MText).Contents
-                                                    AttTxt.AdjustAlignment(AttrNum.Database)
+                                                    AttTxt.AdjustAlignment(AttrID.Database)
                                                     attrMatch = True
                                                     HostApplicationServices.WorkingDatabase = oldWD
                                             End Select
@@ -329,8 +329,8 @@ Partial Public Class PDSImport
             '2. For all entities -> change layer to OMV-Layer
             If Not dbObjs Is Nothing Then
                 If dbObjs.Count > 0 Then
-                    For Each corr As DBObject In dbObjs
-                        Dim sketchEntity As Entity = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, corr.ObjectId, OpenMode.ForWrite)
+                    For Each sketchObj As DBObject In dbObjs
+                        Dim sketchEntity As Entity = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, sketchObj.ObjectId, OpenMode.ForWrite)
                         Dim sketchLayer As LayerTableRecord = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, sketchEntity.LayerId, OpenMode.ForRead)
                         ' The color is made explicit first, so the entity keeps the sketch
                         ' layer's look after changing layer.
@@ -432,11 +432,11 @@ Partial Public Class PDSImport
                 TrAct = AcadDocDB.TransactionManager.StartTransaction()
 
                 ' Scales about the origin. With factor 2, point (10,5) goes to (20,10).
-                Dim translMat As Matrix3d = Matrix3d.Scaling(Factor, Point3d.Origin)
+                Dim scaleMat As Matrix3d = Matrix3d.Scaling(Factor, Point3d.Origin)
                 Dim ms As BlockTableRecord = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getModelSpace(TrAct, AcadDocDB, OpenMode.ForRead)
                 For Each elemId As ObjectId In ms
                     Dim elem As Entity = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, elemId, OpenMode.ForWrite)
-                    transformEnt(elem, translMat)
+                    transformEnt(elem, scaleMat)
                 Next
 
                 TrAct.Commit()

@@ -153,7 +153,7 @@ Partial Public Class PDSImport
 
     'Exchange BHG_X_EDMSText
     '-----------------------------------------------
-    Private Shared Function exchangeEDMSText_S3D(ByRef AcadDocDB As Database, CSVContent As SortedList(Of String, IniSettingsConten_SmartSketch3D.CSVLine)) As Boolean
+    Private Shared Function exchangeEDMSText_S3D(ByRef AcadDocDB As Database, CSVContent As SortedList(Of String, IniSettingsContent_SmartSketch3D.CSVLine)) As Boolean
         exchangeEDMSText_S3D = True
         If AcadDocDB Is Nothing = False Then
             Dim TrAct As Transaction = Nothing
@@ -213,7 +213,7 @@ Partial Public Class PDSImport
                             ' Only ids that also appear in the CSV get a tag block; the others are
                             ' passed over without a message.
                             If CSVContent.ContainsKey(kvp.Key) = True Then
-                                Dim csvLineItem As IniSettingsConten_SmartSketch3D.CSVLine = CSVContent.Item(kvp.Key)
+                                Dim csvLineItem As IniSettingsContent_SmartSketch3D.CSVLine = CSVContent.Item(kvp.Key)
 
                                 '-> get/create the layer
                                 Dim entLayername As String = Mid(kvp.Value.LayerName, 1, 5) & "_TXT_" & Mid(kvp.Value.LayerName, 11) & "H"

@@ -361,7 +361,7 @@ Partial Public Class PDSImport
          Return bOK
       End Function
    End Class
-   Friend Class IniSettingsConten_SmartSketch3D
+   Friend Class IniSettingsContent_SmartSketch3D
 
       ''' <summary>
       ''' One data row of the CSV: IDU;ViewName;ClassInfo;ItemTag;NormTag;SapGuid;LineID. The IDU is

@@ -381,7 +381,7 @@ Partial Public Class PDSImport
             Dim rbfileEx As Boolean = My.Computer.FileSystem.FileExists(DwgRefBlockName)
             If rbfileEx Then
                 Try
-                    Dim aenderungBlRef As BlockReference = Nothing
+                    Dim dwgRefBlRef As BlockReference = Nothing
 
                     ' Reference rows are drawn only while both collections hold the same
                     ' two-digit index, starting at "00". The first index missing from either
@@ -389,25 +389,25 @@ Partial Public Class PDSImport
                     For li As Integer = 0 To 99
                         Dim liStr As String = Format(li, "00")
                         If Me.pDwgNrColl.Contains(liStr) AndAlso Me.pDwgNrRefColl.Contains(liStr) Then
-                            Dim new_aenderung_obID As ObjectId = BlockRefInsert(TrAct, Space, DwgRefBlockName, TitleBlRef.Position,
+                            Dim new_dwgRef_obID As ObjectId = BlockRefInsert(TrAct, Space, DwgRefBlockName, TitleBlRef.Position,
                                                                                 TitleBlRef.LayerId, TitleBlRef.ScaleFactors, 0.0#,
                                                                                 True)
-                            If new_aenderung_obID.IsValid Then
-                                aenderungBlRef = getObjectByObjectID(TrAct, new_aenderung_obID)
+                            If new_dwgRef_obID.IsValid Then
+                                dwgRefBlRef = getObjectByObjectID(TrAct, new_dwgRef_obID)
                                 ' Row li is shifted by (-350, 25 + 6 * li) drawing units times
                                 ' the title block's X scale, so consecutive rows are 6 units
                                 ' apart.
-                                aenderungBlRef.TransformBy(Matrix3d.Displacement(New Vector3d(-350, 25 + 6 * li, 0) * TitleBlRef.ScaleFactors.X))
+                                dwgRefBlRef.TransformBy(Matrix3d.Displacement(New Vector3d(-350, 25 + 6 * li, 0) * TitleBlRef.ScaleFactors.X))
 
                                 If Me.pDwgNrColl.Contains(liStr) Then
-                                    Call BlockRefSetAttValue(TrAct, aenderungBlRef.AttributeCollection, "ZNR", Me.pDwgNrColl.Item(liStr).ToString, False)
+                                    Call BlockRefSetAttValue(TrAct, dwgRefBlRef.AttributeCollection, "ZNR", Me.pDwgNrColl.Item(liStr).ToString, False)
                                 End If
                                 If Me.pDwgNrRefColl.Contains(liStr) Then
-                                    Call BlockRefSetAttValue(TrAct, aenderungBlRef.AttributeCollection, "ZUG-ZCHNG", Me.pDwgNrRefColl.Item(liStr).ToString, False)
+                                    Call BlockRefSetAttValue(TrAct, dwgRefBlRef.AttributeCollection, "ZUG-ZCHNG", Me.pDwgNrRefColl.Item(liStr).ToString, False)
                                 End If
 
 
-                                Call BlockRefUpdateAttPositions(TrAct, aenderungBlRef)
+                                Call BlockRefUpdateAttPositions(TrAct, dwgRefBlRef)
 
                             Else
                                 TORTERIOMessaging.MessageAdd("Error dwg-reference-block could not be inserted '" & DwgRefBlockName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.IniFileContent.setDwgVerweise")

@@ -204,10 +204,10 @@ Partial Public Class PDSImport
                         TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(vbCrLf & "reading csv-file", True, True, True)
                     End If
 
-                    ' The CSV content is held on IniSettingsConten_SmartSketch3D itself. Its
+                    ' The CSV content is held on IniSettingsContent_SmartSketch3D itself. Its
                     ' members are read later for the border name, the old block reference and the
                     ' EDMS text.
-                    If IniSettingsConten_SmartSketch3D.readFile(CurrentFilename.ToUpper.Replace(".DWG", ".CSV")) = False Then
+                    If IniSettingsContent_SmartSketch3D.readFile(CurrentFilename.ToUpper.Replace(".DWG", ".CSV")) = False Then
                         TORTERIOTools.TORTERIOMessaging.MessageAdd2("CSV-file could not be read (" & CurrentFilename.ToUpper.Replace(".DWG", ".CSV") & ")", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
                         ok = False
                     End If
@@ -222,8 +222,8 @@ Partial Public Class PDSImport
                             ' match by name and NewFilename is a fresh name for the next revision. If none
                             ' match, both names are the same. That equality later decides whether
                             ' a border and title block get inserted.
-                            Dim temsplateName As String = iniFile_PDS.getSaveName_Part1 & "*.dwg"
-                            Dim fnames As List(Of String) = My.Computer.FileSystem.GetFiles(DestDirectory, FileIO.SearchOption.SearchTopLevelOnly, {temsplateName}).OrderBy(Function(f) f, StringComparer.OrdinalIgnoreCase).ToList
+                            Dim templateName As String = iniFile_PDS.getSaveName_Part1 & "*.dwg"
+                            Dim fnames As List(Of String) = My.Computer.FileSystem.GetFiles(DestDirectory, FileIO.SearchOption.SearchTopLevelOnly, {templateName}).OrderBy(Function(f) f, StringComparer.OrdinalIgnoreCase).ToList
                             If Not fnames Is Nothing AndAlso fnames.Count > 0 Then
                                 Dim maxRev As Integer = getRevIndexFromFilename(fnames(fnames.Count - 1), iniFile_PDS.getSaveName_Part1 & "_")
                                 Dim rev2Check As Integer = iniFile_PDS.getLastRevIndex
@@ -331,7 +331,7 @@ Partial Public Class PDSImport
 
                 'get name of title-block and border (for S3D)
                 If ImportType = "SMARTSKETCH_3D" AndAlso ok Then
-                    ok = IniSettingsConten_SmartSketch3D.getBorderAndTitleName(AcadDocDB, True, 0.01)
+                    ok = IniSettingsContent_SmartSketch3D.getBorderAndTitleName(AcadDocDB, True, 0.01)
                     If Not ok Then
                         TORTERIOTools.TORTERIOMessaging.MessageAdd2("Error getting name of block for title-block and border", Nothing, TORTERIOMessaging.MsgTypes.Error, False, Nothing)
                     End If
@@ -367,7 +367,7 @@ Partial Public Class PDSImport
                                 End If
 
                                 'insert new title-block
-                                Dim tileBlkRef As Teigha.DatabaseServices.BlockReference = Nothing
+                                Dim titleBlkRef As Teigha.DatabaseServices.BlockReference = Nothing
                                 If ok AndAlso NewFilenameSupposed = NewFilename Then
                                     If Not isAcSonEnabled OrElse True Then
                                         TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(vbCrLf & "inserting title-block", True, True, True)
@@ -377,8 +377,8 @@ Partial Public Class PDSImport
                                     ' The title block is anchored at the lower-right corner of the
                                     ' border's extents: (MaxX, MinY, 0). Example: extents
                                     ' (0,0)-(841,594) give an insertion point of (841,0,0).
-                                    tileBlkRef = insertTitleBlock(AcadDocDB, iniFile_PDS, New Teigha.Geometry.Point3d(ext.MaxPoint.X, ext.MinPoint.Y, 0), RevIndex)
-                                    ok = Not tileBlkRef Is Nothing
+                                    titleBlkRef = insertTitleBlock(AcadDocDB, iniFile_PDS, New Teigha.Geometry.Point3d(ext.MaxPoint.X, ext.MinPoint.Y, 0), RevIndex)
+                                    ok = Not titleBlkRef Is Nothing
 
                                 End If
 
@@ -391,15 +391,15 @@ Partial Public Class PDSImport
                                 NewFilename = ""
 
                                 'insert new title-block
-                                Dim tileBlkRefId As Teigha.DatabaseServices.ObjectId
+                                Dim titleBlkRefId As Teigha.DatabaseServices.ObjectId
                                 If ok Then
                                     If Not isAcSonEnabled OrElse True Then
                                         TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(vbCrLf & "inserting title-block", True, True, True)
                                     End If
 
-                                    tileBlkRefId = getTitleBlock(AcadDocDB)
-                                    If tileBlkRefId.IsValid Then
-                                        Dim attList As Collection = getBlockAttributesFromText(AcadDocDB, tileBlkRefId, TextToAtt_MaxDistX, 3.0, isAcSonEnabled, False)
+                                    titleBlkRefId = getTitleBlock(AcadDocDB)
+                                    If titleBlkRefId.IsValid Then
+                                        Dim attList As Collection = getBlockAttributesFromText(AcadDocDB, titleBlkRefId, TextToAtt_MaxDistX, 3.0, isAcSonEnabled, False)
 
                                         If Not attList Is Nothing AndAlso attList.Count > 0 Then
                                             NewFilename = ""
@@ -551,15 +551,15 @@ Partial Public Class PDSImport
                                             ' file.
                                             If ImportType = "Smartplant Isometrics (ISketch)".ToUpper Then
                                                 If ok Then
-                                                    ok = iniFile_ISketch.saveAsAttributes(AcadDocDB, tileBlkRefId)
+                                                    ok = iniFile_ISketch.saveAsAttributes(AcadDocDB, titleBlkRefId)
                                                 End If
                                             ElseIf ImportType = "Smartplant Isometrics PROJECTS (PDF only)".ToUpper Then
                                                 If ok Then
-                                                    ok = iniFile_ISketch.saveAsAttributes(AcadDocDB, tileBlkRefId)
+                                                    ok = iniFile_ISketch.saveAsAttributes(AcadDocDB, titleBlkRefId)
                                                 End If
                                             ElseIf ImportType = "ISO-APPARATE" Then
                                                 If ok Then
-                                                    ok = iniFile_IsoApparate.saveAsAttributes(AcadDocDB, tileBlkRefId)
+                                                    ok = iniFile_IsoApparate.saveAsAttributes(AcadDocDB, titleBlkRefId)
                                                 End If
                                             End If
 
@@ -581,12 +581,12 @@ Partial Public Class PDSImport
                                     ok = False
                                 End If
                             Case "SMARTSKETCH_3D"
-                                Dim borderAndTileBlockName As String = IniSettingsConten_SmartSketch3D.BorderAndTitleblock_Filename
+                                Dim borderAndTitleBlockName As String = IniSettingsContent_SmartSketch3D.BorderAndTitleblock_Filename
                                 ' The border directory is resolved relative to the add-in's own
                                 ' folder. Exactly one matching file is required; zero or several
                                 ' matches fail the import.
                                 Dim dirName As String = My.Computer.FileSystem.CombinePath(My.Application.Info.DirectoryPath, "..\..\SYMBOLS\ELVONIA\TITLE_and_BORDERS")
-                                Dim fnames As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(dirName, FileIO.SearchOption.SearchTopLevelOnly, {borderAndTileBlockName & ".dwg"})
+                                Dim fnames As System.Collections.ObjectModel.ReadOnlyCollection(Of String) = My.Computer.FileSystem.GetFiles(dirName, FileIO.SearchOption.SearchTopLevelOnly, {borderAndTitleBlockName & ".dwg"})
                                 If Not fnames Is Nothing AndAlso fnames.Count = 1 Then
 
                                     Dim borderAndTitleBlockFile As String = fnames(0)
@@ -645,7 +645,7 @@ Partial Public Class PDSImport
                                     End Try
 
                                     'get references
-                                    Dim borderAndTitleBlockID As Teigha.DatabaseServices.ObjectId = IniSettingsConten_SmartSketch3D.BorderAndTitleBlock_OldBlockRefID
+                                    Dim borderAndTitleBlockID As Teigha.DatabaseServices.ObjectId = IniSettingsContent_SmartSketch3D.BorderAndTitleBlock_OldBlockRefID
                                     If borderAndTitleBlockID.IsValid Then
                                         Dim borderAndTitleBlockBR As Teigha.DatabaseServices.BlockReference = acTrans.GetObject(borderAndTitleBlockID, Teigha.DatabaseServices.OpenMode.ForWrite)
                                         Dim borderAndTitleBlockBRExploded As New Teigha.DatabaseServices.DBObjectCollection
@@ -677,9 +677,9 @@ Partial Public Class PDSImport
                                     End If
 
                                     If ok Then
-                                        Dim tileBlkRefId2 As Teigha.DatabaseServices.ObjectId = getTitleBlock(AcadDocDB)
-                                        If tileBlkRefId2.IsValid Then
-                                            Dim attList As Collection = getBlockAttributesFromText(AcadDocDB, tileBlkRefId2, TextToAtt_MaxDistX, 3.0, isAcSonEnabled, False)
+                                        Dim titleBlkRefId As Teigha.DatabaseServices.ObjectId = getTitleBlock(AcadDocDB)
+                                        If titleBlkRefId.IsValid Then
+                                            Dim attList As Collection = getBlockAttributesFromText(AcadDocDB, titleBlkRefId, TextToAtt_MaxDistX, 3.0, isAcSonEnabled, False)
 
                                             If Not attList Is Nothing AndAlso attList.Count > 0 Then
                                                 NewFilename = ""
@@ -728,14 +728,14 @@ Partial Public Class PDSImport
                                                         ' WorkingDatabase is switched to the title block's
                                                         ' database only for the selection-set call and
                                                         ' restored on the next line.
-                                                        Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = tileBlkRefId2.Database
+                                                        Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = titleBlkRefId.Database
                                                         Dim blkRefs As Bricscad.EditorInput.SelectionSet = TORTERIOAcadConn.TORTERIOAcTools.getSelectionSet_ByBlockNames(ed_orig, "*edms*aenderung*", "*", True, False, "")
                                                         Teigha.DatabaseServices.HostApplicationServices.WorkingDatabase = db_orig
 
                                                         If Not blkRefs Is Nothing AndAlso blkRefs.Count > 0 Then
                                                             Dim acTrans2 As Teigha.DatabaseServices.Transaction = Nothing
                                                             Try
-                                                                acTrans2 = tileBlkRefId2.Database.TransactionManager.StartTransaction()
+                                                                acTrans2 = titleBlkRefId.Database.TransactionManager.StartTransaction()
 
                                                                 For Each bref As Teigha.DatabaseServices.ObjectId In blkRefs.GetObjectIds
                                                                     If bref.IsValid AndAlso bref.IsErased = False Then
@@ -814,7 +814,7 @@ Partial Public Class PDSImport
                                         End If
                                     End If
                                 Else
-                                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Titleblock '" & borderAndTileBlockName & "' could not be found at '" & dirName & "'.", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
+                                    TORTERIOTools.TORTERIOMessaging.MessageAdd2("Titleblock '" & borderAndTitleBlockName & "' could not be found at '" & dirName & "'.", Nothing, TORTERIOMessaging.MsgTypes.All, False, Nothing)
                                     ok = False
                                 End If
                         End Select
@@ -937,7 +937,7 @@ Partial Public Class PDSImport
                         TORTERIOAcadConn.TORTERIOAcConn.AcSendMessage(vbCrLf & "insert EDMS-Text for EED", True, True, True)
                     End If
 
-                    ok = exchangeEDMSText_S3D(AcadDocDB, IniSettingsConten_SmartSketch3D.CSVContent)
+                    ok = exchangeEDMSText_S3D(AcadDocDB, IniSettingsContent_SmartSketch3D.CSVContent)
                 End If
 
 

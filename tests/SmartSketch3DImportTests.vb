@@ -64,16 +64,16 @@ Public Class SmartSketch3DImportTests
         ' a text at the origin of model space wins over the texts in the block there
         File.WriteAllText("IN/S3D/S2.DWG", File.ReadAllText("IN/S3D/S1.DWG").Replace("<Insert Name=""PUMP""", "<Text Text="" A4_s3d "" Position=""0.005,0""/><Insert Name=""PUMP"""))
         Dim db As Database = Read("IN/S3D/S2.DWG")
-        Assert.True(PDSImport.IniSettingsConten_SmartSketch3D.getBorderAndTitleName(db, True, 0.01))
-        Assert.Equal("A4_s3d", PDSImport.IniSettingsConten_SmartSketch3D.BorderAndTitleblock_Filename)
+        Assert.True(PDSImport.IniSettingsContent_SmartSketch3D.getBorderAndTitleName(db, True, 0.01))
+        Assert.Equal("A4_s3d", PDSImport.IniSettingsContent_SmartSketch3D.BorderAndTitleblock_Filename)
 
         db = Read("IN/S3D/S1.DWG")
-        Assert.True(PDSImport.IniSettingsConten_SmartSketch3D.getBorderAndTitleName(db, True, 0.01))
-        Assert.Equal("A3_s3d_rahmen", PDSImport.IniSettingsConten_SmartSketch3D.BorderAndTitleblock_Filename)
+        Assert.True(PDSImport.IniSettingsContent_SmartSketch3D.getBorderAndTitleName(db, True, 0.01))
+        Assert.Equal("A3_s3d_rahmen", PDSImport.IniSettingsContent_SmartSketch3D.BorderAndTitleblock_Filename)
 
         ' two block references at the origin: no border can be told
         File.WriteAllText("IN/S3D/S3.DWG", File.ReadAllText("IN/S3D/S1.DWG").Replace("<Insert Name=""PUMP"" Position=""200,150""/>", "<Insert Name=""PUMP""/>"))
-        Assert.False(PDSImport.IniSettingsConten_SmartSketch3D.getBorderAndTitleName(Read("IN/S3D/S3.DWG"), True, 0.01))
-        Assert.Equal("", PDSImport.IniSettingsConten_SmartSketch3D.BorderAndTitleblock_Filename)
+        Assert.False(PDSImport.IniSettingsContent_SmartSketch3D.getBorderAndTitleName(Read("IN/S3D/S3.DWG"), True, 0.01))
+        Assert.Equal("", PDSImport.IniSettingsContent_SmartSketch3D.BorderAndTitleblock_Filename)
     End Sub
 End Class
