@@ -34,12 +34,10 @@ Partial Public Class PDSImport
             ' and nothing changes.
             If BlRefs.Count > 0 And DBTexts.Count > 0 Then
                 For Each bl As BlockReference In BlRefs
-                    Dim bName As String = bl.Name
                     If Not bl.AttributeCollection Is Nothing Then
                         If bl.AttributeCollection.Count > 0 Then
                             For Each AttrID As ObjectId In bl.AttributeCollection
                                 Dim AttTxt As AttributeReference = TORTERIO.TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, AttrID, OpenMode.ForWrite)
-                                Dim TagStr As String = AttTxt.Tag
                                 Dim ContentStr As String = AttTxt.TextString
 
                                 If AttTxt.TextString.Trim.Length = 0 OrElse overwriteAttributesContent = True Then
@@ -114,7 +112,6 @@ Partial Public Class PDSImport
                                             Do Until tRot >= 0
                                                 tRot = tRot + Math.PI
                                             Loop
-                                            Dim rot_left_bottom_to_top As Boolean = tRot < Math.PI / 100
 
                                             '#3 If the Text has a valid content and is not rotated we can pass on
                                             If ent.IsErased = False AndAlso isTextEmpty(ent) = False AndAlso tRot = 0 Then

@@ -54,7 +54,7 @@ Partial Public Class PDSImport
             End If
 
         Catch ex As System.Exception
-            MessageAdd("Error running scripts in drawing '" & AcadDoc.Database.Filename & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.Import", ex, CType(255, MsgTypes), False, Nothing)
+            MessageAdd("Error running scripts in drawing '" & AcadDoc.Database.Filename & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.Import", ex, MsgTypes.All, False, Nothing)
             OK = False
         End Try
         Return OK
@@ -109,7 +109,7 @@ Partial Public Class PDSImport
 
             trAct.Commit()
         Catch ex As System.Exception
-            MessageAdd("Error converting BlockDefinitions in '" & AcadDocDB.Filename & "' (properties to 'byblock')", "TORTERIO.Beltanor.PDSExchange.PDSImport.ConvertGeom", ex, CType(255, MsgTypes), False, Nothing)
+            MessageAdd("Error converting BlockDefinitions in '" & AcadDocDB.Filename & "' (properties to 'byblock')", "TORTERIO.Beltanor.PDSExchange.PDSImport.ConvertGeom", ex, MsgTypes.All, False, Nothing)
             OK = False
 
         Finally
@@ -144,7 +144,7 @@ Partial Public Class PDSImport
                     Dim AcadModSpace As BlockTableRecord = getModelSpace(trAct, AcadDocDB, OpenMode.ForWrite)
 
                     Dim tmpLayerID As ObjectId = createLayer(trAct, AcadDocDB, "0", 7S, -1, 0.0, "", True, True, 0S)
-                    Dim TemplateDwgID As ObjectId = BlockRefInsert(trAct, AcadModSpace, TemplateDwgName, Point3d.Origin, tmpLayerID, New Scale3d(1, 1, 1), 0.0, True, CType(255, MsgTypes))
+                    Dim TemplateDwgID As ObjectId = BlockRefInsert(trAct, AcadModSpace, TemplateDwgName, Point3d.Origin, tmpLayerID, New Scale3d(1, 1, 1), 0.0, True, MsgTypes.All)
                     ' If the insert fails, the transaction is not committed, so layer 0 is left as
                     ' it was.
                     If TemplateDwgID.IsValid Then
@@ -156,18 +156,18 @@ Partial Public Class PDSImport
                     Else
 
                         MessageAdd("Error importing template-file '" & TemplateDwgName & "'" & vbNewLine & _
-                                    "File does not exist or is not an AutoCAD-Drawing", "TORTERIO.Beltanor.PDSExchange.PDSImport.importTemplateDwg", Nothing, CType(255, MsgTypes), False, Nothing)
+                                    "File does not exist or is not an AutoCAD-Drawing", "TORTERIO.Beltanor.PDSExchange.PDSImport.importTemplateDwg", Nothing, MsgTypes.All, False, Nothing)
                         OK = False
                     End If
                 Else
 
                     MessageAdd("Error getting template-file '" & TemplateDwgName & "'" & vbNewLine & _
-                                    "File does not exist or is not an AutoCAD-Drawing", "TORTERIO.Beltanor.PDSExchange.PDSImport.importTemplateDwg", Nothing, CType(255, MsgTypes), False, Nothing)
+                                    "File does not exist or is not an AutoCAD-Drawing", "TORTERIO.Beltanor.PDSExchange.PDSImport.importTemplateDwg", Nothing, MsgTypes.All, False, Nothing)
                     OK = False
 
                 End If
             Catch ex As System.Exception
-                MessageAdd("Unknown error importing template-file '" & TemplateDwgName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.importTemplateDwg", Nothing, CType(255, MsgTypes), False, Nothing)
+                MessageAdd("Unknown error importing template-file '" & TemplateDwgName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.importTemplateDwg", Nothing, MsgTypes.All, False, Nothing)
                 OK = False
             Finally
                 If trAct IsNot Nothing Then
@@ -245,10 +245,10 @@ Partial Public Class PDSImport
             ' example, 2500 scanned with 3 errors reports 2497 converted.
             AcSendMessage(vbCr & "Scanned: " & i.ToString & " (Converted: " & i - ErrorCount & " / Errors: " & ErrorCount.ToString & ")", True, False, True)
 
-            If ErrorCount > 0 Then MessageAdd("Error converting entities in '" & AcadDocDB.Filename & "'" & vbNewLine & ErrorCount.ToString & " nicht zuordenbar", "TORTERIO.Beltanor.PDSExchange.PDSImport.ConvertGeom", Nothing, CType(255, MsgTypes), False, Nothing)
+            If ErrorCount > 0 Then MessageAdd("Error converting entities in '" & AcadDocDB.Filename & "'" & vbNewLine & ErrorCount.ToString & " nicht zuordenbar", "TORTERIO.Beltanor.PDSExchange.PDSImport.ConvertGeom", Nothing, MsgTypes.All, False, Nothing)
 
         Catch ex As System.Exception
-            MessageAdd("Error converting entities in '" & AcadDocDB.Filename & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.ConvertGeom", ex, CType(255, MsgTypes), False, Nothing)
+            MessageAdd("Error converting entities in '" & AcadDocDB.Filename & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.ConvertGeom", ex, MsgTypes.All, False, Nothing)
             OK = False
 
         Finally
@@ -283,11 +283,10 @@ Partial Public Class PDSImport
                 Dim AcadModSpace As BlockTableRecord = getModelSpace(TrAct, AcadDocDB, OpenMode.ForWrite)
 
                 Dim tmpLayerID As ObjectId = createLayer(TrAct, AcadDocDB, SymbLayer_Border, 7S, -1, 0.0, "", True, True, 0S)
-                Dim borderBlrefID As ObjectId = BlockRefInsert(TrAct, AcadModSpace, BorderName, Point3d.Origin, tmpLayerID, New Scale3d(1, 1, 1), 0.0, True, CType(255, MsgTypes))
+                Dim borderBlrefID As ObjectId = BlockRefInsert(TrAct, AcadModSpace, BorderName, Point3d.Origin, tmpLayerID, New Scale3d(1, 1, 1), 0.0, True, MsgTypes.All)
                 If borderBlrefID.IsValid Then
                     Dim borderBlref As BlockReference = getObjectByObjectID(TrAct, borderBlrefID, OpenMode.ForWrite)
-                    Dim borderEnt As Entity = borderBlref
-                    Dim borderExt As Extents3d = getAcadOrigExtents3D(borderEnt)
+                    Dim borderExt As Extents3d = getAcadOrigExtents3D(borderBlref)
 
                     If IniFile.getBorderCoords IsNot Nothing Then
                         ' Moves the border so that its minimum X meets ExtCoords(0) and its
@@ -303,17 +302,17 @@ Partial Public Class PDSImport
 
                     insertBorderBlock = borderBlref
                 Else
-                    MessageAdd("Error inserting drawing-border '" & BorderName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertBorderBlock", Nothing, CType(255, MsgTypes), False, Nothing)
+                    MessageAdd("Error inserting drawing-border '" & BorderName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertBorderBlock", Nothing, MsgTypes.All, False, Nothing)
                 End If
 
 
             Else
-                MessageAdd("Error inserting drawing-border, drawing does not exist '" & BorderName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertBorderBlock", Nothing, CType(255, MsgTypes), False, Nothing)
+                MessageAdd("Error inserting drawing-border, drawing does not exist '" & BorderName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertBorderBlock", Nothing, MsgTypes.All, False, Nothing)
             End If
 
 
         Catch ex As System.Exception
-            MessageAdd("Error inserting drawing-border", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertBorderBlock", ex, CType(255, MsgTypes), False, Nothing)
+            MessageAdd("Error inserting drawing-border", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertBorderBlock", ex, MsgTypes.All, False, Nothing)
         End Try
 
     End Function
@@ -334,7 +333,7 @@ Partial Public Class PDSImport
                 Dim AcadModSpace As BlockTableRecord = getModelSpace(trAct, AcadDocDB, OpenMode.ForWrite)
 
                 Dim tmpLayerID As ObjectId = createLayer(trAct, AcadDocDB, SymbLayer_Title, 7S, -1, 0.0, "", True, True, 0S)
-                Dim titleBlrefID As ObjectId = BlockRefInsert(trAct, AcadModSpace, SkopfBlockName, InsPnt, tmpLayerID, New Scale3d(1, 1, 1), 0.0, True, CType(255, MsgTypes))
+                Dim titleBlrefID As ObjectId = BlockRefInsert(trAct, AcadModSpace, SkopfBlockName, InsPnt, tmpLayerID, New Scale3d(1, 1, 1), 0.0, True, MsgTypes.All)
                 If titleBlrefID.IsValid Then
                     Dim titleBlref As BlockReference = getObjectByObjectID(trAct, titleBlrefID, OpenMode.ForWrite)
 
@@ -353,16 +352,16 @@ Partial Public Class PDSImport
                     End If
 
                 Else
-                    MessageAdd("Error inserting title-block '" & SkopfBlockName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertTitleBlock", Nothing, CType(255, MsgTypes), False, Nothing)
+                    MessageAdd("Error inserting title-block '" & SkopfBlockName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertTitleBlock", Nothing, MsgTypes.All, False, Nothing)
                 End If
 
             Else
-                MessageAdd("Error inserting title-block, drawing does not exist '" & SkopfBlockName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertTitleBlock", Nothing, CType(255, MsgTypes), False, Nothing)
+                MessageAdd("Error inserting title-block, drawing does not exist '" & SkopfBlockName & "'", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertTitleBlock", Nothing, MsgTypes.All, False, Nothing)
             End If
 
 
         Catch ex As System.Exception
-            MessageAdd("Error inserting title-block", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertTitleBlock", ex, CType(255, MsgTypes), False, Nothing)
+            MessageAdd("Error inserting title-block", "TORTERIO.Beltanor.PDSExchange.PDSImport.insertTitleBlock", ex, MsgTypes.All, False, Nothing)
 
         Finally
             If trAct IsNot Nothing Then
@@ -391,7 +390,6 @@ Partial Public Class PDSImport
             trAct = AcadDocDB.TransactionManager.StartTransaction
 
             Dim AcadModSpace As BlockTableRecord = getModelSpace(trAct, AcadDocDB, OpenMode.ForRead)
-            Dim BlRefType As Type = GetType(Teigha.DatabaseServices.BlockReference)
 
 
             Dim bkTab As BlockTable = getObjectByObjectID(trAct, AcadDocDB.BlockTableId, OpenMode.ForRead)
@@ -407,9 +405,9 @@ Partial Public Class PDSImport
                         If BlReferences IsNot Nothing AndAlso BlReferences.Count = 1 Then
                             getTitleBlock = BlReferences.Item(0)
                         ElseIf BlReferences Is Nothing OrElse BlReferences.Count = 0 Then
-                            MessageAdd("Error getting title-block from drawing (there is no title-block)", "TORTERIO.Beltanor.PDSExchange.PDSImport.getTitleBlock", Nothing, CType(255, MsgTypes), False, Nothing)
+                            MessageAdd("Error getting title-block from drawing (there is no title-block)", "TORTERIO.Beltanor.PDSExchange.PDSImport.getTitleBlock", Nothing, MsgTypes.All, False, Nothing)
                         Else
-                            MessageAdd("Error getting title-block from drawing (there are more than one title-blocks)", "TORTERIO.Beltanor.PDSExchange.PDSImport.getTitleBlock", Nothing, CType(255, MsgTypes), False, Nothing)
+                            MessageAdd("Error getting title-block from drawing (there are more than one title-blocks)", "TORTERIO.Beltanor.PDSExchange.PDSImport.getTitleBlock", Nothing, MsgTypes.All, False, Nothing)
                         End If
 
                         ' Only the first matching definition is examined, even if later ones also
@@ -421,7 +419,7 @@ Partial Public Class PDSImport
             Next
 
         Catch ex As System.Exception
-            MessageAdd("Error getting title-block from drawing", "TORTERIO.Beltanor.PDSExchange.PDSImport.getTitleBlock", ex, CType(255, MsgTypes), False, Nothing)
+            MessageAdd("Error getting title-block from drawing", "TORTERIO.Beltanor.PDSExchange.PDSImport.getTitleBlock", ex, MsgTypes.All, False, Nothing)
             getTitleBlock = ObjectId.Null
 
         Finally
@@ -558,7 +556,7 @@ Partial Public Class PDSImport
 
 
         Catch ex As System.Exception
-            MessageAdd("Error changing elements from temporary ISketch-Layer to ELVONIA-Layer", "TORTERIO.Beltanor.PDSExchange.PDSImport.changeEntLayer", ex, CType(255, MsgTypes), False, Nothing)
+            MessageAdd("Error changing elements from temporary ISketch-Layer to ELVONIA-Layer", "TORTERIO.Beltanor.PDSExchange.PDSImport.changeEntLayer", ex, MsgTypes.All, False, Nothing)
             getBlockAttributesFromText2 = Nothing
         Finally
             If trAct IsNot Nothing Then

@@ -21,7 +21,6 @@ Partial Public Class PDSImport
         If AcadDocDB Is Nothing = False Then
             Dim TrAct As Transaction = Nothing
             Try
-                Dim typeMtext As Type = GetType(Teigha.DatabaseServices.MText)
                 Dim typeDBText As Type = GetType(Teigha.DatabaseServices.DBText)
                 ' Every change goes through this one transaction; an exception skips Commit, so
                 ' disposing drops every insert and erase made so far.
@@ -61,62 +60,61 @@ Partial Public Class PDSImport
                                     ' result to False, and the text is left in place.
                                     If (br.AttributeCollection Is Nothing = False) AndAlso (br.AttributeCollection.Count > 0) Then
                                         For Each attID As ObjectId In br.AttributeCollection
-                                            Dim AttDef As AttributeReference = TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, attID, OpenMode.ForRead)
+                                            Dim AttRef As AttributeReference = TORTERIOAcadConn.TORTERIOAcTools.getObjectByObjectID(TrAct, attID, OpenMode.ForRead)
                                             ' Tags are compared upper-cased; tags not listed keep
                                             ' what the block defines.
-                                            Select Case AttDef.Tag.ToUpper
+                                            Select Case AttRef.Tag.ToUpper
                                                 Case "TAG_NUMMER_ELVONIA02"
-                                                    AttDef.UpgradeOpen()
-                                                    ' AttributeReference derives from DBText; height,
-                                                    ' width factor and style are copied so the tag looks
-                                                    ' like the replaced text at scale 1.
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).Height = dbText.Height
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).WidthFactor = dbText.WidthFactor
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextStyleId = dbText.TextStyleId
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextString = dbText.TextString
+                                                    AttRef.UpgradeOpen()
+                                                    ' Height, width factor and style are copied so the
+                                                    ' tag looks like the replaced text at scale 1.
+                                                    AttRef.Height = dbText.Height
+                                                    AttRef.WidthFactor = dbText.WidthFactor
+                                                    AttRef.TextStyleId = dbText.TextStyleId
+                                                    AttRef.TextString = dbText.TextString
                                                     ' The source text is only erased when the block
                                                     ' carries this tag; without it the text stays next
                                                     ' to the new block.
                                                     ent.UpgradeOpen()
                                                     ent.Erase()
                                                 Case "PLANTCODE"
-                                                    AttDef.UpgradeOpen()
+                                                    AttRef.UpgradeOpen()
                                                     Dim clearTextString As String = IniFile.getEDMSText_NORMTAG(dbText.TextString)
                                                     If clearTextString.Length >= 6 Then
                                                         ' Characters 1-2 and 4-6 of the normalised tag:
                                                         ' "AB-CDEF" gives "ABCDE". Shorter tags leave the
                                                         ' attribute's default value.
-                                                        DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextString = Mid(clearTextString, 1, 2) & Mid(clearTextString, 4, 3)
+                                                        AttRef.TextString = Mid(clearTextString, 1, 2) & Mid(clearTextString, 4, 3)
                                                     End If
                                                 Case "PLANTMEMBER"
-                                                    AttDef.UpgradeOpen()
+                                                    AttRef.UpgradeOpen()
                                                     Dim clearTextString As String = IniFile.getEDMSText_NORMTAG(dbText.TextString)
                                                     If clearTextString.Length >= 2 Then
                                                         ' First two characters of the normalised tag:
                                                         ' "AB-CDEF" gives "AB".
-                                                        DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextString = Mid(clearTextString, 1, 2)
+                                                        AttRef.TextString = Mid(clearTextString, 1, 2)
                                                     End If
                                                 Case "BAUHAUPTGRUPPE_ELVONIA01"
                                                     '-> do nothing
                                                 Case "BHG_MAINGROUP"
-                                                    AttDef.UpgradeOpen()
+                                                    AttRef.UpgradeOpen()
                                                     Dim clearTextString As String = IniFile.getEDMSText_NORMTAG(dbText.TextString)
                                                     If clearTextString.Length >= 3 Then
                                                         ' Third character of the normalised tag: "12A345"
                                                         ' gives "A".
-                                                        DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextString = Mid(clearTextString, 3, 1)
+                                                        AttRef.TextString = Mid(clearTextString, 3, 1)
                                                     End If
                                                 Case "TAG_STANDARD_ELVONIA"
                                                     '-> do nothing
                                                 Case "SAPGUID_ELVONIA"
-                                                    AttDef.UpgradeOpen()
+                                                    AttRef.UpgradeOpen()
                                                     ' The SAP GUID and the normalised tag come from the
                                                     ' settings rules applied to the original text
                                                     ' string.
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextString = IniFile.getEDMSText_SAPGUID(dbText.TextString)
+                                                    AttRef.TextString = IniFile.getEDMSText_SAPGUID(dbText.TextString)
                                                 Case "TAG_NUMMER_NORM"
-                                                    AttDef.UpgradeOpen()
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextString = IniFile.getEDMSText_NORMTAG(dbText.TextString)
+                                                    AttRef.UpgradeOpen()
+                                                    AttRef.TextString = IniFile.getEDMSText_NORMTAG(dbText.TextString)
                                             End Select
                                         Next
                                     Else
@@ -243,41 +241,41 @@ Partial Public Class PDSImport
                                 Dim BrObjID As ObjectId = TORTERIOAcadConn.TORTERIOAcTools.BlockRefInsert(TrAct, btr, DrawingFullName, kvp.Value.midPnt, layerId, BaseScale, BaseRotationAngle, True, TORTERIOTools.TORTERIOMessaging.MsgTypes.Undefined)
                                 If BrObjID.IsValid = True Then
 
-                                    Dim br As BlockReference = CType(TrAct.GetObject(BrObjID, OpenMode.ForRead), BlockReference)
+                                    Dim br As BlockReference = TrAct.GetObject(BrObjID, OpenMode.ForRead)
 
                                     '-> now all attributes will be writen
                                     '----------------------------------------------------------------------------------------
                                     If (br.AttributeCollection Is Nothing = False) AndAlso (br.AttributeCollection.Count > 0) Then
                                         For Each attID As ObjectId In br.AttributeCollection
-                                            Dim AttDef As AttributeReference = TrAct.GetObject(attID, OpenMode.ForRead)
-                                            Select Case AttDef.Tag.ToUpper
+                                            Dim AttRef As AttributeReference = TrAct.GetObject(attID, OpenMode.ForRead)
+                                            Select Case AttRef.Tag.ToUpper
                                                 Case "TAG_NUMMER_ELVONIA02"
-                                                    AttDef.UpgradeOpen()
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).Height = FontFactor
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).WidthFactor = 1
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextString = csvLineItem.pItemTag
+                                                    AttRef.UpgradeOpen()
+                                                    AttRef.Height = FontFactor
+                                                    AttRef.WidthFactor = 1
+                                                    AttRef.TextString = csvLineItem.pItemTag
                                                 Case "PLANTCODE"
                                                     '-> do nothing
                                                 Case "PLANTMEMBER"
                                                     '-> do nothing
                                                 Case "BAUHAUPTGRUPPE_ELVONIA01"
-                                                    AttDef.UpgradeOpen()
+                                                    AttRef.UpgradeOpen()
                                                     ' Both group attributes take the first character of
                                                     ' the derived layer name, which is the first
                                                     ' character of the source layer: "ABCDE..." gives
                                                     ' "A".
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextString = Left(entLayername, 1)
+                                                    AttRef.TextString = Left(entLayername, 1)
                                                 Case "BHG_MAINGROUP"
-                                                    AttDef.UpgradeOpen()
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextString = Left(entLayername, 1)
+                                                    AttRef.UpgradeOpen()
+                                                    AttRef.TextString = Left(entLayername, 1)
                                                 Case "TAG_STANDARD_ELVONIA"
                                                     '-> do nothing
                                                 Case "SAPGUID_ELVONIA"
-                                                    AttDef.UpgradeOpen()
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextString = csvLineItem.pSapGuid
+                                                    AttRef.UpgradeOpen()
+                                                    AttRef.TextString = csvLineItem.pSapGuid
                                                 Case "TAG_NUMMER_NORM"
-                                                    AttDef.UpgradeOpen()
-                                                    DirectCast(AttDef, Teigha.DatabaseServices.DBText).TextString = csvLineItem.pNormTag
+                                                    AttRef.UpgradeOpen()
+                                                    AttRef.TextString = csvLineItem.pNormTag
                                             End Select
                                         Next attID
                                     Else

@@ -236,8 +236,6 @@ Partial Public Class PDSImport
                Dim Line As String
                For Each Line In lines
 
-                  Dim sectName As String = ""
-                  Dim itemName As String = ""
                   If InStr(Line, "=") > 0 Then
                      Dim Left As String = TORTERIO.TORTERIOTools.TORTERIOString.TORTERIO_StringPart(Line, 0, "=").Trim
                      Dim Right As String = TORTERIO.TORTERIOTools.TORTERIOString.TORTERIO_StringPart(Line, 1, "=").Trim
@@ -304,8 +302,6 @@ Partial Public Class PDSImport
                Dim Line As String
                For Each Line In lines
 
-                  Dim sectName As String = ""
-                  Dim itemName As String = ""
                   If InStr(Line, "=") > 0 Then
                      Dim Left As String = TORTERIO.TORTERIOTools.TORTERIOString.TORTERIO_StringPart(Line, 0, "=").Trim
                      Dim Right As String = TORTERIO.TORTERIOTools.TORTERIOString.TORTERIO_StringPart(Line, 1, "=").Trim

@@ -128,7 +128,6 @@ Partial Public Class PDSImport
                         Dim objBlockRef As BlockReference = CType(objDbEnt, BlockReference)
                         objBlockName = getBlockName(objTrans, objBlockRef, False).ToUpper
                         If objBlockName = objBlockAenderungName Then
-                            objBlockRef = CType(objDbEnt, BlockReference)
                             Dim objRevItems As New doSave_AenderungAttributes(objTrans, objBlockRef)
                             Dim objRevKey As String = objRevItems.Key
                             ' A block without a key gets the index after the last one added. The
@@ -306,7 +305,7 @@ Partial Public Class PDSImport
         Dim objReturn As DataRow = Nothing
         If Ent IsNot Nothing Then
             ' This is the class name, upper-cased, e.g. "LINE", "DBTEXT" or "ROTATEDDIMENSION".
-            Dim objEntTypeUcase As String = Ent.GetType.Name.ToString.ToUpper
+            Dim objEntTypeUcase As String = Ent.GetType.Name.ToUpper
             Dim objEntLayerUcase As String = Ent.Layer.ToUpper
             Dim objEntCI As Integer = Ent.ColorIndex
 

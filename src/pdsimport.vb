@@ -73,8 +73,6 @@ Partial Public Class PDSImport
             Dim acDoc As Bricscad.ApplicationServices.Document = Nothing
             Dim acDocLock As Bricscad.ApplicationServices.DocumentLock = Nothing
 
-            Dim XLSConfigFilename As String = ""
-
             Dim iniFile_PDS As IniFileContent_PDS = Nothing
             Dim iniFile_ISketch As IniFileContent_ISKETCH = Nothing
             Dim iniFile_IsoApparate As IniFileContent_ISOApparate = Nothing
@@ -230,9 +228,8 @@ Partial Public Class PDSImport
                                 ' The revision is the ini file's last revision if that is higher
                                 ' than the one in the newest existing file name, otherwise one
                                 ' above it. Example: existing maximum 3 and ini says 2 gives 4;
-                                ' ini says 5 gives 5. IIf evaluates both branches, which is
-                                ' harmless for plain integers.
-                                RevIndex = CInt(IIf(rev2Check > maxRev, rev2Check, maxRev + 1))
+                                ' ini says 5 gives 5.
+                                RevIndex = If(rev2Check > maxRev, rev2Check, maxRev + 1)
                                 NewFilenameSupposed = fnames(fnames.Count - 1)
                                 NewFilename = My.Computer.FileSystem.CombinePath(DestDirectory, iniFile_PDS.getSaveName(RevIndex))
                             Else
@@ -399,7 +396,7 @@ Partial Public Class PDSImport
 
                                     titleBlkRefId = getTitleBlock(AcadDocDB)
                                     If titleBlkRefId.IsValid Then
-                                        Dim attList As Collection = getBlockAttributesFromText(AcadDocDB, titleBlkRefId, TextToAtt_MaxDistX, 3.0, isAcSonEnabled, False)
+                                        Dim attList As Collection = getBlockAttributesFromText(AcadDocDB, titleBlkRefId, TextToAtt_MaxDistX, TextToAtt_MaxDistY, isAcSonEnabled, False)
 
                                         If Not attList Is Nothing AndAlso attList.Count > 0 Then
                                             NewFilename = ""
@@ -679,7 +676,7 @@ Partial Public Class PDSImport
                                     If ok Then
                                         Dim titleBlkRefId As Teigha.DatabaseServices.ObjectId = getTitleBlock(AcadDocDB)
                                         If titleBlkRefId.IsValid Then
-                                            Dim attList As Collection = getBlockAttributesFromText(AcadDocDB, titleBlkRefId, TextToAtt_MaxDistX, 3.0, isAcSonEnabled, False)
+                                            Dim attList As Collection = getBlockAttributesFromText(AcadDocDB, titleBlkRefId, TextToAtt_MaxDistX, TextToAtt_MaxDistY, isAcSonEnabled, False)
 
                                             If Not attList Is Nothing AndAlso attList.Count > 0 Then
                                                 NewFilename = ""
