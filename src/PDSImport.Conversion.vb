@@ -327,7 +327,7 @@ Partial Public Class PDSImport
 
             ' getTitleBlock matches block names against the start of this file name, so the two
             ' names must change together.
-            Dim SkopfBlockName As String = SymbolDirectory & "\TITLE_and_BORDERS\sk-edms_elvonia-pk_standard_ohne-aenderungen.dwg"
+            Dim SkopfBlockName As String = SymbolDirectory & "\" & SymbName_Title
             If My.Computer.FileSystem.FileExists(SkopfBlockName) Then
 
                 Dim AcadModSpace As BlockTableRecord = getModelSpace(trAct, AcadDocDB, OpenMode.ForWrite)
@@ -341,7 +341,7 @@ Partial Public Class PDSImport
                     ' disposed uncommitted, which discards the inserted title block and its layer,
                     ' and Nothing is returned.
                     If IniFile.fillGeneralAttributes(trAct, titleBlref, SaveRevIndex) Then
-                        If IniFile.setAenderungBlrefs(trAct, AcadModSpace, titleBlref, True, SaveRevIndex) Then
+                        If IniFile.setAenderungBlrefs(trAct, AcadModSpace, titleBlref, DrawAenderungsbloeckeAnyway, SaveRevIndex) Then
                             If IniFile.setDwgVerweise(trAct, AcadModSpace, titleBlref) Then
 
                                 trAct.Commit()

@@ -36,7 +36,7 @@ Partial Public Class PDSImport
                         If ent.GetType.Equals(typeDBText) = True Then
                             Dim dbText As DBText = ent
                             '-> check, if block to insert is existing or not
-                            Dim DrawingFullName As String = SymbolDirectory & "\DRAWING_GENERAL\BHG_X\ELVONIA_X_EDMSText.dwg"
+                            Dim DrawingFullName As String = SymbolDirectory & "\DRAWING_GENERAL\BHG_X\" & EDMSText_BlockName
                             ' The block file is checked for each matching text, so a missing file
                             ' logs one message per text and makes the result False; the loop still
                             ' goes on.
@@ -156,7 +156,7 @@ Partial Public Class PDSImport
         If AcadDocDB Is Nothing = False Then
             Dim TrAct As Transaction = Nothing
             Try
-                Dim DrawingFullName As String = SymbolDirectory & "\DRAWING_GENERAL\BHG_X\ELVONIA_X_EDMSText.dwg"
+                Dim DrawingFullName As String = SymbolDirectory & "\DRAWING_GENERAL\BHG_X\" & EDMSText_BlockName
                 ' The block file is checked once before any transaction opens; when it is missing,
                 ' False is returned and the drawing is untouched.
                 If My.Computer.FileSystem.FileExists(DrawingFullName) = False Then

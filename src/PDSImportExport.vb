@@ -260,7 +260,7 @@ Partial Public Class PDSImport
                                          ByVal DrawAnyway As Boolean, ByVal SaveRevIndex As Integer) As Boolean
             Dim success As Boolean = True
 
-            Dim AenderungBlockName As String = PDSImport.SymbolDirectory & "\TITLE_and_BORDERS\" & "sk-edms_aenderung_block.dwg"
+            Dim AenderungBlockName As String = PDSImport.SymbolDirectory & "\" & SymbName_TitleAenderung
             Dim rbfileEx As Boolean = My.Computer.FileSystem.FileExists(AenderungBlockName)
             If rbfileEx Then
                 Try
@@ -377,7 +377,7 @@ Partial Public Class PDSImport
         Friend Function setDwgVerweise(ByRef TrAct As Transaction, ByRef Space As BlockTableRecord, ByRef TitleBlRef As BlockReference) As Boolean
             Dim success As Boolean = True
 
-            Dim DwgRefBlockName As String = PDSImport.SymbolDirectory & "\TITLE_and_BORDERS\" & "sk-edms_zug-zeichn_block.dwg"
+            Dim DwgRefBlockName As String = PDSImport.SymbolDirectory & "\" & SymbName_TitleVerweis
             Dim rbfileEx As Boolean = My.Computer.FileSystem.FileExists(DwgRefBlockName)
             If rbfileEx Then
                 Try
