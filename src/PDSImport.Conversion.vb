@@ -35,7 +35,7 @@ Partial Public Class PDSImport
     End Function
 
 
-    'run scripts from ImportConfig.xml
+    'run scripts from the config table T_Scripts
     Private Shared Function doScripts(ByRef AcadDoc As Bricscad.ApplicationServices.Document, ByRef ScrTable As DataTable, beforeGeomConversion As Boolean, ImportType As String) As Boolean
 
         Dim OK As Boolean = True

@@ -373,7 +373,7 @@ Partial Public Class PDSImport
     ''' </summary>
     ''' <param name="TrAct"></param>
     ''' <param name="AcadDocDB"></param>
-    ''' <param name="ConfigRow">Configuration from PdsImport.xml</param>
+    ''' <param name="ConfigRow">Configuration row of the config table T_Import</param>
     ''' <param name="Ent"></param>
     ''' <param name="DwgScale"></param>
     ''' <returns></returns>
